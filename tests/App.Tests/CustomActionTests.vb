@@ -1,13 +1,12 @@
 ' The Visual Basic custom actions, run by the Windows Installer stand-in as the installer runs them.
 Public Class CustomActionTests
-    Shared ReadOnly App As String = Path.Combine(AppContext.BaseDirectory, "App.exe")
+    ReadOnly App As String = Path.Combine(AppContext.BaseDirectory, "App.exe")
 
     <Fact>
     Public Sub EncryptPasswordTurnsDbPasswordIntoTheHexOfItsTripleDes()
-        Dim output As String = Program("MsiRun.exe", App, "EncryptPassword", "DBPASSWORD=secret")
-
-        ' The same as: printf secret | openssl enc -des-ede3-cbc -K 0102...18 -iv 17320C6960D26C77
-        Assert.Contains("ActionResult: Success" & vbLf & "DBPASSWORD=1AC9582560FDDE6E" & vbLf, output)
+        ' As: printf secret | openssl enc -des-ede3-cbc -K 0102...18 -iv 17320C6960D26C77 | xxd -p
+        Assert.EndsWith("ActionResult: Success" & vbLf & "DBPASSWORD=1AC9582560FDDE6E" & vbLf,
+            Program("MsiRun.exe", App, "EncryptPassword", "DBPASSWORD=secret"))
     End Sub
 
     <Fact>
@@ -16,18 +15,14 @@ Public Class CustomActionTests
         Dim config As String = Path.Combine(appDir, "Talratra.PMM.exe.config")
         File.WriteAllText(config, "{LANGUAGE} {EDITION} {DBTYPE} {LICSERVER} {DBSERVER} {DBDATABASE} {DBAUTHTYPE} {DBUSER} {DBPASSWORD}")
 
-        Dim output As String = Program("MsiRun.exe", App, "UpdateConfig", "APPDIR=" & appDir,
+        Assert.Contains("ActionResult: Success", Program("MsiRun.exe", App, "UpdateConfig", "APPDIR=" & appDir,
             "LANGUAGE=de", "EDITION=Pro", "DBTYPE=MSSQL", "LICSERVER=lic01", "DBSERVER=db01",
-            "DBDATABASE=pmm", "DBAUTHTYPE=SQL", "DBUSER=sa", "DBPASSWORD=1AC9582560FDDE6E")
-
-        Assert.Contains("ActionResult: Success", output)
+            "DBDATABASE=pmm", "DBAUTHTYPE=SQL", "DBUSER=sa", "DBPASSWORD=1AC9582560FDDE6E"))
         Assert.Equal("de Pro MSSQL lic01 db01 pmm SQL sa 1AC9582560FDDE6E", File.ReadAllText(config))
     End Sub
 
     <Fact>
     Public Sub UpdateConfigFailsWhenTheConfigFileIsMissing()
-        Dim output As String = Program("MsiRun.exe", App, "UpdateConfig", "APPDIR=" & Temp())
-
-        Assert.Contains("ActionResult: Failure", output)
+        Assert.Contains("ActionResult: Failure", Program("MsiRun.exe", App, "UpdateConfig", "APPDIR=" & Temp()))
     End Sub
 End Class

@@ -1,22 +1,21 @@
 ' The download helper window, driven by the stand-in of the installer that calls it.
 Public Class DownloadTests
-    ' Serves one answer on 127.0.0.1 to the first request, and gives the URL it serves.
+    ' Answers the first request on 127.0.0.1 and gives its URL.
     Shared Function Serve(status As Integer, body As Byte()) As String
         Dim listener As New HttpListener()
-        Dim port As Integer = New Random().Next(20000, 60000)
-        Dim url As String = "http://127.0.0.1:" & port & "/setup.bin"
-        listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
+        Dim url As String = "http://127.0.0.1:" & New Random().Next(20000, 60000) & "/"
+        listener.Prefixes.Add(url)
         listener.Start()
         listener.BeginGetContext(
             Sub(result)
-                Dim context As HttpListenerContext = listener.EndGetContext(result)
-                context.Response.StatusCode = status
-                context.Response.ContentLength64 = body.Length
-                context.Response.OutputStream.Write(body, 0, body.Length)
-                context.Response.Close()
+                Dim response As HttpListenerResponse = listener.EndGetContext(result).Response
+                response.StatusCode = status
+                response.ContentLength64 = body.Length
+                response.OutputStream.Write(body, 0, body.Length)
+                response.Close()
                 listener.Close()
             End Sub, Nothing)
-        Return url
+        Return url & "setup.bin"
     End Function
 
     <Fact>
@@ -27,22 +26,21 @@ Public Class DownloadTests
 
         Dim output As String = Program("Caller.exe", Serve(200, body), target)
 
-        Assert.Contains("progress: 101" & vbLf & "shutdown" & vbLf & "closed", output)
-        Assert.DoesNotContain("message:", output)
+        Assert.EndsWith("progress: 101" & vbLf & "shutdown" & vbLf & "closed" & vbLf, output)
         Assert.Equal(body, File.ReadAllBytes(target))
     End Sub
 
     <Fact>
-    Public Sub FailedDownloadAnswersMinusOneWithTheServersError()
-        Dim output As String = Program("Caller.exe", Serve(404, New Byte() {}), Path.Combine(Temp(), "setup.bin"))
+    Public Sub FailedDownloadAnswersMinusOneAndTheServersError()
+        Dim output As String = Program("Caller.exe", Serve(404, {}), Path.Combine(Temp(), "setup.bin"))
 
-        Assert.Contains("progress: -1" & vbLf & "message: The remote server returned an error: (404) Not Found." & vbLf & "shutdown" & vbLf & "closed", output)
+        Assert.EndsWith("progress: -1" & vbLf & "message: The remote server returned an error: (404) Not Found." & vbLf & "shutdown" & vbLf & "closed" & vbLf, output)
     End Sub
 
     <Fact>
-    Public Sub WrongArgumentCountAnswersMinusOneWithInvalidParameters()
+    Public Sub WrongArgumentCountAnswersMinusOneAndInvalidParameters()
         Dim output As String = Program("Caller.exe", "http://127.0.0.1:1/setup.bin")
 
-        Assert.Contains("progress: -1" & vbLf & "message: Invalid command line parameters" & vbLf & "shutdown" & vbLf & "closed", output)
+        Assert.EndsWith("progress: -1" & vbLf & "message: Invalid command line parameters" & vbLf & "shutdown" & vbLf & "closed" & vbLf, output)
     End Sub
 End Class

@@ -1,36 +1,24 @@
-' The programs are started as the installer starts them: each in its own mono process, with the
-' stand-ins of stubs/ found through LD_LIBRARY_PATH (and LD_PRELOAD for kernel32: Mono's own
-' configuration sends kernel32.dll to the runtime itself, where a preloaded library is found).
+' Each program runs in its own mono process, as the installer runs it, with the stand-ins of stubs/
+' on LD_LIBRARY_PATH, and kernel32's preloaded: Mono's own configuration sends kernel32.dll to the
+' runtime itself, where a preloaded library's functions are found.
 Module Run
-    Public ReadOnly Root As String = FindRoot(AppContext.BaseDirectory)
-
-    Function FindRoot(dir As String) As String
-        Do Until Directory.Exists(Path.Combine(dir, "stubs", "lib"))
-            dir = Path.GetDirectoryName(dir.TrimEnd("/"c))
-        Loop
-        Return dir
-    End Function
+    ReadOnly Libs As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../../stubs/lib"))
 
     Function Temp() As String
-        Dim dir As String = Path.Combine(Path.GetTempPath(), "app-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(dir)
-        Return dir
+        Return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
     End Function
 
-    ' Runs one of the built programs beside this assembly and returns its output.
     Function Program(exe As String, ParamArray args As String()) As String
-        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(AppContext.BaseDirectory, exe) & """ " & String.Join(" ", args.Select(Function(a) """" & a & """"))) With {
+        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(AppContext.BaseDirectory, exe) & """" & String.Concat(args.Select(Function(a) " """ & a & """"))) With {
             .UseShellExecute = False,
-            .RedirectStandardOutput = True,
-            .RedirectStandardError = True
+            .RedirectStandardOutput = True
         }
-        info.EnvironmentVariables("LD_LIBRARY_PATH") = Path.Combine(Root, "stubs", "lib")
-        info.EnvironmentVariables("LD_PRELOAD") = Path.Combine(Root, "stubs", "lib", "libkernel32.so")
+        info.EnvironmentVariables("LD_LIBRARY_PATH") = Libs
+        info.EnvironmentVariables("LD_PRELOAD") = Path.Combine(Libs, "libkernel32.so")
         Using process As Process = Process.Start(info)
-            Dim errors = process.StandardError.ReadToEndAsync()
             Dim output As String = process.StandardOutput.ReadToEnd()
             Assert.True(process.WaitForExit(60000), exe & " did not end")
-            Return output & errors.Result
+            Return output
         End Using
     End Function
 End Module

@@ -4,13 +4,12 @@ using Xunit;
 
 public class CleanUpTests
 {
-    public CleanUpTests() => Run.Isolate();
-
     const string AgentKey = @"Software\Talvivel\InfoStage\Agent";
+    readonly string agentDir = Run.Temp();
 
-    static string AgentFolderAndKey()
+    public CleanUpTests()
     {
-        string agentDir = Run.Temp();
+        Run.Isolate();
         Directory.CreateDirectory(Path.Combine(agentDir, "bin"));
         File.WriteAllText(Path.Combine(agentDir, "bin", "Agent.exe"), "agent");
         using (var key = Registry.LocalMachine.CreateSubKey(AgentKey))
@@ -18,29 +17,25 @@ public class CleanUpTests
             key.SetValue("Version", "1.0");
             key.Flush();
         }
-        return agentDir;
     }
+
+    (int ExitCode, string Output) UninstallCleanup() =>
+        Run.Program("MsiRun.exe", Run.Built("InstallHelper.exe"), "UninstallCleanup", "CustomActionData=AGENTDIR=" + agentDir);
 
     [Fact]
     public void UninstallCleanupDeletesTheAgentFolderThenItsKey()
     {
-        string agentDir = AgentFolderAndKey();
-
-        var run = Run.Program("MsiRun.exe", Run.Built("InstallHelper.exe"), "UninstallCleanup", "CustomActionData=AGENTDIR=" + agentDir);
-
-        Assert.Contains("ActionResult: Success", run.Output);
+        Assert.Contains("ActionResult: Success", UninstallCleanup().Output);
         Assert.False(Directory.Exists(agentDir));
-        using (var key = Registry.LocalMachine.OpenSubKey(AgentKey))
-            Assert.Null(key);
+        Assert.Null(Registry.LocalMachine.OpenSubKey(AgentKey));
     }
 
     [Fact]
     public void UninstallCleanupFailsAndKeepsTheKeyWhenTheFolderIsMissing()
     {
-        string agentDir = AgentFolderAndKey();
         Directory.Delete(agentDir, true);
 
-        var run = Run.Program("MsiRun.exe", Run.Built("InstallHelper.exe"), "UninstallCleanup", "CustomActionData=AGENTDIR=" + agentDir);
+        var run = UninstallCleanup();
 
         Assert.Equal(1, run.ExitCode);
         Assert.Contains("ActionResult: Failure", run.Output);

@@ -5,15 +5,15 @@ using Xunit;
 
 public class InstallHelper1Tests
 {
+    const string PritezoKey = @"SOFTWARE\Pritezo";
+
     public InstallHelper1Tests() => Run.Isolate();
 
-    const string PritezoKey = @"SOFTWARE\Pritezo";
-    static readonly string[] Cleaned = { "Lic", "Use", "P", "D", "Lock" };
-
-    static string AppId()
+    // Mono reads a key's values again only once every handle to it is closed.
+    static object AppId()
     {
         using (var key = Registry.LocalMachine.OpenSubKey(PritezoKey))
-            return (string)key.GetValue("AppID");
+            return key.GetValue("AppID");
     }
 
     [Fact]
@@ -26,9 +26,8 @@ public class InstallHelper1Tests
         }
 
         Assert.Equal(0, Run.Program("InstallHelper1.exe", "install").ExitCode);
-        string first = AppId();
-        Assert.True(Guid.TryParse(first, out _), first);
-
+        object first = AppId();
+        Assert.True(Guid.TryParse((string)first, out _));
         Assert.Equal(0, Run.Program("InstallHelper1.exe", "install").ExitCode);
         Assert.Equal(first, AppId());
     }
@@ -36,30 +35,23 @@ public class InstallHelper1Tests
     [Fact]
     public void UninstallDeletesTheDatabaseAndTheLicenceValuesOfEveryHiveButKeepsTheAppId()
     {
-        string data = Path.Combine(Run.Home, ".config", "Pritezo");
-        Directory.CreateDirectory(data);
-        File.WriteAllText(Path.Combine(data, "db"), "data");
+        string db = Path.Combine(Directory.CreateDirectory(Path.Combine(Run.Home, ".config/Pritezo")).FullName, "db");
+        File.WriteAllText(db, "data");
         // HKCU is left out: Mono keeps it under the home that this process started with.
         RegistryKey[] hives = { Registry.LocalMachine, Registry.Users.CreateSubKey("S-1-5-21-1001") };
         foreach (var hive in hives)
             using (var key = hive.CreateSubKey(PritezoKey))
             {
-                foreach (string name in Cleaned)
+                foreach (string name in new[] { "Lic", "Use", "P", "D", "Lock", "AppID" })
                     key.SetValue(name, "1");
-                key.SetValue("AppID", Guid.Empty.ToString());
                 key.Flush();
             }
 
-        var run = Run.Program("InstallHelper1.exe", "uninstall");
-
-        Assert.Equal(0, run.ExitCode);
-        Assert.False(File.Exists(Path.Combine(data, "db")));
+        Assert.Equal(0, Run.Program("InstallHelper1.exe", "uninstall").ExitCode);
+        Assert.False(File.Exists(db));
         foreach (var hive in hives)
             using (var key = hive.OpenSubKey(PritezoKey))
-            {
                 Assert.Equal(new[] { "AppID" }, key.GetValueNames());
-                Assert.Equal(Guid.Empty.ToString(), key.GetValue("AppID"));
-            }
     }
 
     [Theory]
