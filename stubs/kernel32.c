@@ -3,26 +3,11 @@
    GlobalGetAtomName copies an atom's name back, as the caller of the download helper does.
    Mono's own configuration sends kernel32.dll to the runtime itself, so the library is preloaded
    (LD_PRELOAD), where the runtime finds its functions. */
-#include <strings.h>
-#include <string.h>
-
-#define MAX_ATOMS 0x3FFF
-
-static char *names[MAX_ATOMS];
-static unsigned int count;
+#include "names.h"
 
 unsigned short GlobalAddAtom(const char *name)
 {
-    unsigned int i;
-    if (name == NULL || *name == '\0')
-        return 0;
-    for (i = 0; i < count; i++)
-        if (strcasecmp(names[i], name) == 0)
-            return 0xC000 + i;
-    if (count == MAX_ATOMS)
-        return 0;
-    names[count] = strdup(name);
-    return 0xC000 + count++;
+    return number(name);
 }
 
 unsigned int GlobalGetAtomName(unsigned short atom, char *buffer, int size)

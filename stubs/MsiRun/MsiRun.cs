@@ -4,6 +4,7 @@
 // calls the [CustomAction] method named ACTION, and prints its ActionResult and the given
 // properties as they stand after. The exit code is 0 for Success, 1 otherwise.
 using System;
+using System.Collections.Generic;
 using System.Linq;
 using System.Reflection;
 using Microsoft.Deployment.WindowsInstaller;
@@ -23,10 +24,11 @@ static class MsiRun
             .Single(method => method.Name == args[1] && method.IsDefined(typeof(CustomActionAttribute), false));
 
         Session session = Session.FromHandle((IntPtr)1, false);
-        string[] names = args.Skip(2).Select(pair => pair.Substring(0, pair.IndexOf('='))).ToArray();
+        var names = new List<string>();
         foreach (string pair in args.Skip(2))
         {
-            session[pair.Substring(0, pair.IndexOf('='))] = pair.Substring(pair.IndexOf('=') + 1);
+            names.Add(pair.Substring(0, pair.IndexOf('=')));
+            session[names.Last()] = pair.Substring(pair.IndexOf('=') + 1);
         }
 
         var result = (ActionResult)action.Invoke(null, new object[] { session });
