@@ -25,14 +25,12 @@ namespace InstallHelper1
                 throw new ArgumentException();
             }
 
-            if (args[0].Equals("install", StringComparison.OrdinalIgnoreCase)
-                || args[0].Length == "install".Length)
+            if (args[0].Equals("install", StringComparison.OrdinalIgnoreCase))
             {
                 Install();
                 return;
             }
-            else if (args[0].Equals("uninstall", StringComparison.OrdinalIgnoreCase)
-                || args[0].Length == "uninstall".Length)
+            else if (args[0].Equals("uninstall", StringComparison.OrdinalIgnoreCase))
             {
                 Uninstall();
                 return;
